@@ -90,7 +90,7 @@ Public Class Form1
 
             Case "Restart (Restore Apps)"
                 cline = cline & " /g"
-                statustext = "PC will Restart in "
+                statustext = "PC will Restart (Restore Apps) in "
         End Select
 
         If chk_comment.Checked = True And txt_comment.Text <> "" Then
@@ -150,8 +150,8 @@ Public Class Form1
 
 
                 Shell(cline, AppWinStyle.MinimizedFocus)
-                ' The form stays open after Hibernate or Log Off and closes after the other
-                ' actions.
+                ' The form stays open after Hibernate, Log Off or Restart (Restore Apps) and closes
+                ' after the other actions.
                 If Not statustext.Contains("Hibernate") And Not statustext.Contains("Log Off") And Not statustext.Contains("Apps") Then
                     Me.Close()
 
