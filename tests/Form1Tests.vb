@@ -48,7 +48,8 @@ Public Class Form1Tests
         Find(Of Button)("bt_accept").PerformClick()
     End Sub
 
-    ' Runs the step, then closes the message box it shows and returns that box's message.
+    ' Runs the step, then closes the message box it shows and returns that box's message (Mono's
+    ' message box keeps it in the field msgbox_text).
     Private Function MsgBoxText(stepThatShowsIt As Action) As String
         Dim text As String = Nothing
         Dim closer As New Timer With {.Interval = 100}
