@@ -25,7 +25,6 @@ Public Class Form1
     End Sub
 
     Private Sub bt_accept_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bt_accept.Click
-        Dim ignore As Boolean = False
         ' Cleared on every Accept so an earlier exact-time run can't turn this one into exact
         ' mode.
         exactend = 0
